@@ -16,8 +16,8 @@ Public Class AutoUpdateDataToDBSrv
         ' TransFlag decides whether this method owns the transaction. Only when it is True
         ' does it commit, roll back, close the connection and dispose the transaction.
         Dim TransFlag As Boolean
-        Dim sqlCn As SqlClient.SqlConnection = Nothing
-        Dim SqlTrans As SqlClient.SqlTransaction = Nothing
+        Dim sqlCn As SqlClient.SqlConnection = parSqlCn
+        Dim SqlTrans As SqlClient.SqlTransaction = parSqlTrans
 
         Dim objN As SqlDmlPreparation
         TransFlag = DBSQLTool.CheckConnection(SqlTrans, sqlCn)
@@ -62,8 +62,8 @@ Public Class AutoUpdateDataToDBSrv
     Public Shared Sub UpdateData(ByRef parDS As DataSet, ByVal parSqlDMLType As EnumClass.SqlDMLType, Optional ByRef parSqlCn As SqlClient.SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlClient.SqlTransaction = Nothing)
         Dim TransFlag As Boolean
 
-        Dim sqlCn As SqlClient.SqlConnection = Nothing
-        Dim SqlTrans As SqlClient.SqlTransaction = Nothing
+        Dim sqlCn As SqlClient.SqlConnection = parSqlCn
+        Dim SqlTrans As SqlClient.SqlTransaction = parSqlTrans
         Dim DT As DataTable
         TransFlag = DBSQLTool.CheckConnection(SqlTrans, sqlCn)
 
@@ -75,9 +75,9 @@ Public Class AutoUpdateDataToDBSrv
                 If DT.TableName = "" Then
                     Throw New Exception("DataTable的名稱位指定，無法處理自動更新程序。")
                 End If
-                ' Each nested call runs its own CheckConnection and commits or rolls back
-                ' according to its own TransFlag.
-                UpdateData(DT, DT.TableName, parSqlDMLType, parSqlCn, parSqlTrans)
+                ' Each nested call is given this call's connection and transaction, so every
+                ' table runs in the one transaction that this call commits or rolls back.
+                UpdateData(DT, DT.TableName, parSqlDMLType, sqlCn, SqlTrans)
             Next
             If TransFlag Then SqlTrans.Commit()
         Catch ex As Exception
@@ -105,8 +105,8 @@ Public Class AutoUpdateDataToDBSrv
         Dim TransFlag As Boolean
         Dim DT As DataTable
 
-        Dim sqlCn As SqlClient.SqlConnection = Nothing
-        Dim SqlTrans As SqlClient.SqlTransaction = Nothing
+        Dim sqlCn As SqlClient.SqlConnection = parSqlCn
+        Dim SqlTrans As SqlClient.SqlTransaction = parSqlTrans
         Dim objN As SqlDmlPreparation
         TransFlag = DBSQLTool.CheckConnection(SqlTrans, sqlCn)
         DT = MyEntityTools.EntityToDataTable.EntitiesToDataTable(parEntityObj)
@@ -150,8 +150,8 @@ Public Class AutoUpdateDataToDBSrv
     Public Shared Sub UpdateData(ByRef parObjList As List(Of Object), parTableName As String, ByVal parSqlDMLType As EnumClass.SqlDMLType, Optional ByRef parSqlCn As SqlClient.SqlConnection = Nothing, Optional ByRef parSqlTrans As SqlClient.SqlTransaction = Nothing)
         Dim TransFlag As Boolean
 
-        Dim sqlCn As SqlClient.SqlConnection = Nothing
-        Dim SqlTrans As SqlClient.SqlTransaction = Nothing
+        Dim sqlCn As SqlClient.SqlConnection = parSqlCn
+        Dim SqlTrans As SqlClient.SqlTransaction = parSqlTrans
         TransFlag = DBSQLTool.CheckConnection(SqlTrans, sqlCn)
 
 
@@ -159,7 +159,7 @@ Public Class AutoUpdateDataToDBSrv
             ' Elements are sent one at a time in list order, and the first failure stops the
             ' loop. An empty list sends nothing but, with TransFlag True, still commits.
             For i As Integer = 0 To parObjList.Count - 1
-                UpdateData(parObjList(i), parTableName, parSqlDMLType, parSqlCn, parSqlTrans)
+                UpdateData(parObjList(i), parTableName, parSqlDMLType, sqlCn, SqlTrans)
             Next
             If TransFlag Then SqlTrans.Commit()
         Catch ex As Exception

@@ -188,7 +188,7 @@ Public Class SqlDmlPreparation
         ' from an earlier Add.
         bolIdentityFlag = False
         Select Case enmSqlDMLType
-            Case EnumClass.SqlDMLType.Add
+            Case EnumClass.SqlDMLType.Insert
                 Dim strValue As String = ""
                 For Each itmDR As DataRow In objSchemaDT.Rows
                     If objSourceDT.Columns.Contains(itmDR("ColName")) Then
@@ -230,7 +230,7 @@ Public Class SqlDmlPreparation
 
                     sbReturnSqlTxt.Append(strValue & vbNewLine)
                 End If
-            Case EnumClass.SqlDMLType.Modify
+            Case EnumClass.SqlDMLType.Update
                 Dim strValue As String = ""
 
                 For Each itmDR As DataRow In objSchemaDT.Rows
@@ -327,8 +327,8 @@ Public Class SqlDmlPreparation
         ' rebuilt for each row.
         Dim strSqlTxt As String = GetSQLTxtReady()
         Dim bolAutoClose As Boolean = False
-        ' When this returns True, this method owns the connection and transaction, and closes and
-        ' disposes them in Finally.
+        ' When this returns True, this method owns the connection and transaction: it commits once
+        ' every row went through, and closes and disposes them in Finally.
         bolAutoClose = DBSQLTool.CheckConnection(objSqlTrans, objSqlCn)
         Try
             For Each ObjDR As DataRow In objSourceDT.Rows
@@ -341,7 +341,7 @@ Public Class SqlDmlPreparation
                     DBSQLTool.GetDBExec(strSqlTxt, objInputPars, objSqlCn, objSqlTrans)
                 End If
             Next
-
+            If bolAutoClose Then objSqlTrans.Commit()
         Catch ex As Exception
             Throw ex
         Finally
