@@ -185,7 +185,7 @@ Public Class SqlDmlPreparation
         End If
 
         ' This is reset on every build, so a reused object does not carry the identity path over
-        ' from an earlier Add.
+        ' from an earlier Insert.
         bolIdentityFlag = False
         Select Case enmSqlDMLType
             Case EnumClass.SqlDMLType.Insert

@@ -8,7 +8,7 @@ Namespace MyEntityTools
         ''' </summary>
         Public Shared Function EntitiesToDataTable(parEntityObj As Object) As DataTable
             Dim objDT As New DataTable
-            Dim lstItems As IEnumerable = If(TypeOf parEntityObj Is IEnumerable AndAlso TypeOf parEntityObj IsNot String, parEntityObj, {parEntityObj})
+            Dim lstItems As IEnumerable = If(TypeOf parEntityObj Is IEnumerable AndAlso TypeOf parEntityObj IsNot String, DirectCast(parEntityObj, IEnumerable), {parEntityObj})
             For Each objItem As Object In lstItems
                 Dim arrProps = objItem.GetType().GetProperties().Where(Function(p) p.CanRead AndAlso p.GetIndexParameters().Length = 0).ToArray()
                 If objDT.Columns.Count = 0 Then
