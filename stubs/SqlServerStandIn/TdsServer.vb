@@ -105,7 +105,7 @@ Public Class TdsServer
     ''' Runs the statements on SQLite and writes their result sets and rows affected, or an ERROR
     ''' token with SQLite's message; False when it failed.
     ''' </summary>
-    Private Shared Function Execute(w As BinaryWriter, parDb As SqliteConnection, parSql As String, parValues As IEnumerable(Of SqliteParameter), parRpc As Boolean)
+    Private Shared Function Execute(w As BinaryWriter, parDb As SqliteConnection, parSql As String, parValues As IEnumerable(Of SqliteParameter), parRpc As Boolean) As Boolean
         Dim bytDone As Byte = If(parRpc, &HFF, &HFD)
         Try
             Using objCmd As New SqliteCommand(parSql, parDb)
