@@ -25,12 +25,15 @@ Public Class DatabaseTests
     End Function
 
     ''' <summary>
-    ''' A table with an identity key Id, Name and Qty; the rows as "Id Name Qty" in Id order.
+    ''' A table with an identity key Id, Name and Qty.
     ''' </summary>
     Private Shared Sub CreateItemTable(parTable As String)
         Query("Create Table " & parTable & " (Id INTEGER PRIMARY KEY, Name NVARCHAR(50), Qty DECIMAL(18,2))")
     End Sub
 
+    ''' <summary>
+    ''' The table's rows, each as its values joined by spaces, in key order.
+    ''' </summary>
     Private Shared Function Rows(parTable As String) As String()
         Return Query("Select * From " & parTable & " Order By 1").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray()
     End Function
