@@ -109,9 +109,9 @@ Public Class AutoUpdateDataToDBSrv
         Dim SqlTrans As SqlClient.SqlTransaction = parSqlTrans
         Dim objN As SqlDmlPreparation
         TransFlag = DBSQLTool.CheckConnection(SqlTrans, sqlCn)
-        DT = MyEntityTools.EntityToDataTable.EntitiesToDataTable(parEntityObj)
 
         Try
+            DT = MyEntityTools.EntityToDataTable.EntitiesToDataTable(parEntityObj)
 
             objN = New SqlDmlPreparation
 

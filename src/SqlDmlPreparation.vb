@@ -125,6 +125,7 @@ Public Class SqlDmlPreparation
         If strTableName = "" Then
             Throw New Exception("未指定要處理的資料表名稱。")
         End If
+        Me.strTableName = strTableName
         objSchemaDT = MySqlSrvTool.MSSQLFun.GetAllTableColsDT(strTableName)
     End Sub
     ''' <summary>
@@ -207,9 +208,10 @@ Public Class SqlDmlPreparation
                             sbParamCols.Append("@par" & itmDR("ColName"))
                         End If
                     Else
-                        ' Every key column missing from the source is collected into one message,
-                        ' which is thrown after the loop.
-                        If itmDR("PKFlag") = "1" Then
+                        ' Every key column missing from the source, but an identity key that the
+                        ' database generates, is collected into one message, which is thrown after
+                        ' the loop.
+                        If itmDR("PKFlag") = "1" AndAlso itmDR("IsIdentityFlag") <> "1" Then
                             If strCheckText <> Nothing Then
                                 strCheckText &= vbNewLine
                             End If

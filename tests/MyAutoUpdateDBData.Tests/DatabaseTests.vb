@@ -54,6 +54,11 @@ Public Class DatabaseTests
         CreateItemTable("Item")
         AutoUpdateDataToDBSrv.UpdateData(ItemTable("Item", "Apple", "Pear"), "Item", EnumClass.SqlDMLType.Insert)
         Assert.Equal({"1 Apple 1.5", "2 Pear 1.5"}, Rows("Item"))
+
+        Dim objNoId As DataTable = ItemTable("Item", "Fig")
+        objNoId.Columns.Remove("Id")
+        AutoUpdateDataToDBSrv.UpdateData(objNoId, "Item", EnumClass.SqlDMLType.Insert)
+        Assert.Equal({"1 Apple 1.5", "2 Pear 1.5", "3 Fig 1.5"}, Rows("Item"))
     End Sub
 
     <Fact>
@@ -150,6 +155,15 @@ Public Class DatabaseTests
         Dim strExpected As String = " Delete From TextItem Where 1=1 " & vbCrLf & " And [Id]=@parOldId" & vbCrLf
         Assert.Equal(strExpected, BaseFun.GetSQLTxtReady(ItemTable("TextItem"), EnumClass.SqlDMLType.Delete, "TextItem"))
         Assert.Equal(strExpected, AutoGenSqlByDT.GetSqlTxtByDataTable(ItemTable("TextItem"), EnumClass.SqlDMLType.Delete, "TextItem"))
+
+        Dim objNoId As DataTable = ItemTable("TextItem")
+        objNoId.Columns.Remove("Id")
+        Assert.StartsWith(" Insert Into TextItem( [Name]", BaseFun.GetSQLTxtReady(objNoId, EnumClass.SqlDMLType.Insert, "TextItem"))
+        Assert.StartsWith(" Insert Into TextItem( [Name]", AutoGenSqlByDT.GetSqlTxtByDataTable(objNoId, EnumClass.SqlDMLType.Insert, "TextItem"))
+
+        Query("Create Table TextNoKey (Id INT, Name NVARCHAR(50), Qty DECIMAL(18,2))")
+        Assert.Equal("", BaseFun.GetSQLTxtReady(ItemTable("TextNoKey"), EnumClass.SqlDMLType.Update, "TextNoKey"))
+        Assert.Equal("", AutoGenSqlByDT.GetSqlTxtByDataTable(ItemTable("TextNoKey"), EnumClass.SqlDMLType.Update, "TextNoKey"))
     End Sub
 
     <Fact>
@@ -159,5 +173,9 @@ Public Class DatabaseTests
         objPrep.UpdateData()
         Assert.Equal({"1 Apple 1.5", "2 Pear 1.5"}, Rows("PrepItem"))
         Assert.Equal(2, objPrep.GetDataIdentityValue)
+
+        Dim objUnnamed As New SqlDmlPreparation With {.DataSource = ItemTable("PrepItem", "Plum"), .SetSqlDMLType = EnumClass.SqlDMLType.Insert}
+        objUnnamed.UpdateData()
+        Assert.Equal({"1 Apple 1.5", "2 Pear 1.5", "3 Plum 1.5"}, Rows("PrepItem"))
     End Sub
 End Class
