@@ -88,8 +88,6 @@ Public Class AutoGenSqlByDT
                 tmpSqlTxt.Append(tmpReturnSqlTxt & vbCrLf)
 
             Case EnumClass.SqlDMLType.Update
-                Dim tmpReturnSqlTxt As String = ""
-
                 '開始檢查傳入資料表參數的欄位
                 For Each td As DataRow In tmpSchemaDT.Rows
                     If parDT.Columns.Contains(td.Item("ColName")) Then
@@ -131,8 +129,6 @@ Public Class AutoGenSqlByDT
                 End If
 
             Case EnumClass.SqlDMLType.Delete
-                Dim tmpReturnSqlTxt As String = ""
-
                 '開始檢查傳入資料表參數的欄位
                 For Each td As DataRow In tmpSchemaDT.Rows
                     ' Delete only matches on key columns. Other columns in parDT are ignored.
@@ -184,9 +180,7 @@ Public Class AutoGenSqlByDT
             Throw New Exception("並未指定DataTable名稱。")
         End If
 
-        Dim newSqlTxt As String = GetSQLTxtReady(parDT, parSqlDMLType, tmpTableName, parSqlCn)
-
-        Return newSqlTxt
+        Return GetSQLTxtReady(parDT, parSqlDMLType, tmpTableName, parSqlCn)
     End Function
 
 
@@ -200,8 +194,7 @@ Public Class AutoGenSqlByDT
     Private Shared Function GetSchemaDT(ByVal parTableName As String, Optional ByRef parSqlCn As SqlClient.SqlConnection = Nothing) As DataTable
         ' The rows are read by ColName, PKFlag and IsIdentityFlag, and both flags are compared
         ' with the string "1".
-        Dim tmpDT As DataTable = MSSQLFun.GetAllTableColsDT(parTableName, parSqlCn:=parSqlCn)
-        Return tmpDT
+        Return MSSQLFun.GetAllTableColsDT(parTableName, parSqlCn:=parSqlCn)
     End Function
 
 End Class

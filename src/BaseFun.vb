@@ -41,14 +41,12 @@ Public Class BaseFun
         Dim PKError As String = ""
 
         Dim getIdentityInsertSQL As String
-        Dim txtRelaOldPKCols As String
 
         Dim txtInsertSQL As New System.Text.StringBuilder
         Dim txtColsValueSQL As New System.Text.StringBuilder
         Dim txtSQL As New System.Text.StringBuilder
 
         Dim tmpDR As DataRow
-        Dim tmpDC As DataColumn
 
         ' Schema flags are compared as the text "1". This filter leaves only primary-key rows
         ' in the default view, so its count is the number of key columns.
@@ -78,7 +76,6 @@ Public Class BaseFun
                             ' plus the column name, so the two schemes must stay in step.
                             txtColsValueSQL.Append("@par" & tmpDR("ColName"))
                         End If
-                        tmpDC = parDT.Columns(tmpDR("ColName"))
                         tmpDT.Columns.Add(GetNewDataColumnObj(tmpDR("ColName"), parDT.Columns(tmpDR("ColName")).DataType))
                     Else
                         ' Key columns missing from the input are collected one line each and
@@ -100,8 +97,6 @@ Public Class BaseFun
                 txtSQL.Append(" ) " & vbCrLf)
                 txtSQL.Append(getIdentityInsertSQL & vbCrLf)
             Case EnumClass.SqlDMLType.Update
-                txtRelaOldPKCols = ""
-
                 For Each tmpDR In mSchemaDT.Rows
                     If parDT.Columns.Contains(tmpDR("ColName")) Then
                         '處理是否為主鍵的資訊
@@ -149,7 +144,6 @@ Public Class BaseFun
                     txtSQL.Append(txtColsValueSQL.ToString & vbCrLf)
                 End If
             Case EnumClass.SqlDMLType.Delete
-                txtRelaOldPKCols = ""
                 For Each tmpDR In mSchemaDT.Rows
                     ' Only key columns filter a delete. Non-key columns also reach the Else
                     ' branch, but they add no error there.

@@ -233,8 +233,6 @@ Public Class SqlDmlPreparation
                     sbReturnSqlTxt.Append(strValue & vbNewLine)
                 End If
             Case EnumClass.SqlDMLType.Update
-                Dim strValue As String = ""
-
                 For Each itmDR As DataRow In objSchemaDT.Rows
                     If objSourceDT.Columns.Contains(itmDR("ColName")) Then
                         '在Update的主鍵包含於資料欄位時，須組合查詢條件與更新的語法
@@ -286,7 +284,6 @@ Public Class SqlDmlPreparation
                 End If
 
             Case EnumClass.SqlDMLType.Delete
-                Dim strValue As String = ""
                 For Each itmDR As DataRow In objSchemaDT.Rows
 
                     If objSourceDT.Columns.Contains(itmDR("ColName")) AndAlso itmDR("PKFlag") = "1" Then
