@@ -134,12 +134,12 @@ Public Class SqlDmlPreparation
     ''' <param name="parDataRow"></param>
     ''' <remarks></remarks>
     Public Function GetSQLParamsReady(ByVal parDataRow As DataRow) As ParameterCollection
-        Dim ObjReturnDT As New ParameterCollection
+        Dim ObjReturnPars As New ParameterCollection
         For Each itmDR As DataRow In objSchemaDT.Rows
             If parDataRow.Table.Columns.Contains(itmDR("ColName")) Then
                 ' The names passed here must line up with the @par and @parOld placeholders that
                 ' GetSQLTxtReady writes into the statement.
-                ObjReturnDT.Add(DBSQLTool.GetSqlParameter(itmDR("ColName"), parDataRow.Item(itmDR("ColName")), itmDR("DataType")))
+                ObjReturnPars.Add(DBSQLTool.GetSqlParameter(itmDR("ColName"), parDataRow.Item(itmDR("ColName")), itmDR("DataType")))
                 If itmDR("PKFlag") = "1" Then
                     ' A source column named "Old" plus the key name supplies the key's previous
                     ' value. Without it the current value is used, so the key condition then
@@ -153,11 +153,11 @@ Public Class SqlDmlPreparation
                     Else
                         strChkColumnName = itmDR("ColName")
                     End If
-                    ObjReturnDT.Add(DBSQLTool.GetSqlParameter(strParName, parDataRow.Item(strChkColumnName), itmDR("DataType")))
+                    ObjReturnPars.Add(DBSQLTool.GetSqlParameter(strParName, parDataRow.Item(strChkColumnName), itmDR("DataType")))
                 End If
             End If
         Next
-        Return ObjReturnDT
+        Return ObjReturnPars
     End Function
     ''' <summary>
     ''' 取得商業功能唯讀寫的SQL語法
