@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs that need a server, through the SQL Server stand-in started in-process once, on a free
+''' Tests that need a server, through the SQL Server stand-in started in-process once, on a free
 ''' port with a fresh SQLite file; each test makes its own tables.
 ''' </summary>
 Public Class DatabaseTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs that need no server: statement text and parameters from a supplied schema.
+''' Tests that need no server: statement text and parameters from a supplied schema.
 ''' </summary>
 Public Class SqlTextTests
     Private Shared Function NewTable(ParamArray parCols As String()) As DataTable
